@@ -94,6 +94,8 @@ Module mGlobal
             ' Initialise newly added ini variables
             IniFile.WriteValue("Server Tool", "ProbeInterval", 10)
             IniFile.WriteValue("Server Tool", "PushTrackerDataInterval", 5)
+            ' Recorded so these defaults are written once, and later edits of them are kept.
+            IniFile.WriteValue("Server Tool", "Version", ST.AppVersion)
 
         End If
 

@@ -82,6 +82,10 @@ Module mGlobalShared
         Warning = 3 'Orange
     End Enum
 
+    Public Enum CommPhoneLogType As Integer 'CommLog.MessageType
+        SMS = 1
+    End Enum
+
     'Structures
     Public Structure ClientVariables
         Public Code As String
@@ -276,7 +280,9 @@ ErrorHandler:
     ''' <summary>
     ''' Returns Nothing for empty text, for invalid JSON, and for valid JSON whose root is not an
     ''' object (an array such as "[1]" fails to parse as JObject). Callers must check for Nothing.
+    ''' Also called as sText.ToJson.
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Function ToJson(ByVal sJson As String) As Newtonsoft.Json.Linq.JObject
         'last reviewed: complete - v2.26, 07/06/2019
         If sJson = "" Then Return Nothing
