@@ -213,6 +213,7 @@ Module mGlobalShared
                 API_StatusUpdated("Removed PP instance for " & iPP.AppVar.AppPath, cAPI.StatusTypes.Warning, cAPI.StatusReferrers.CloudSync)
                 RemoveHandler iPP.OpenConnection_Completed, AddressOf BririFen_OpenConnection_Completed
                 iPP.Dispose()
+                PPInstances.Remove(iPP.AppVar.AppPath)
             End If
         Next
 

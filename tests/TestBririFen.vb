@@ -1,0 +1,43 @@
+''' <summary>
+''' BririFen installs for the tests: a folder with sql.xml that points at a stand-in SQL server
+''' folder, whose BririFen.db is made from the stand-in's schema and holds three jobs.
+''' </summary>
+Module TestBririFen
+
+    Public Function NewInstallFolder() As String
+        Dim sRoot As String = IO.Path.Combine(IO.Path.GetTempPath(), "vellabex-" & Guid.NewGuid.ToString("N")) & "/"
+        IO.Directory.CreateDirectory(sRoot & "app")
+        IO.Directory.CreateDirectory(sRoot & "sql")
+        IO.File.WriteAllBytes(sRoot & "sql/BririFen.db", New Byte() {})
+        Dim oDB As cDatabase = OpenDatabaseFile(sRoot & "sql/BririFen.db")
+        oDB.ExecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bririfen.sql")), False, False)
+        oDB.ExecuteNonQuery("INSERT INTO Jobs (EstNum, JobNum, Status, Rego) VALUES (1, 1, 'O', 'ABC 123'), (2, 2, 'O', 'XYZ1'), (3, 3, 'O', 'QQ22')", False, False)
+        oDB.Disconnect()
+        IO.File.WriteAllText(sRoot & "app/sql.xml", "<SQL><Client>SQLOLEDB</Client><Address>" & sRoot & "sql</Address><Database>BririFen</Database><Password>" & Encrypt("secret", "<ENCRYPTION_KEY>") & "</Password></SQL>")
+        Return sRoot & "app/"
+    End Function
+
+    ''' <summary>
+    ''' Loads the service's settings with these BririFen folders in PPPaths, as a start does.
+    ''' </summary>
+    Public Sub LoadInstances(ByVal sPPPaths As String)
+        ' Offline: the cloud is not needed here.
+        InternetDisconnected = True
+        SetAppVariables()
+        IniFile.WriteValue("Global", "PPPaths", sPPPaths)
+        SetAppVariables()
+    End Sub
+
+    Public Function LoadInstance() As cBririFen
+        LoadInstances(NewInstallFolder())
+        Return PPInstances(1)
+    End Function
+
+    ''' <summary>A SQLite file opened the way cDatabase opens AutoQuote's Jet files.</summary>
+    Public Function OpenDatabaseFile(ByVal sFile As String) As cDatabase
+        Dim oDB As New cDatabase With {.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sFile}
+        oDB.Connect(False, False)
+        Return oDB
+    End Function
+
+End Module
