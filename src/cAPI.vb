@@ -184,9 +184,9 @@ ErrorHandler:
                 MsgRow = Nothing
 
                 oSmsId = ToLng(oJProperty.Value("sms_log_id"))
-                oDateReceived = ToDate(oJProperty.Value("date_received"), "")
-                oSender = ToStr(oJProperty.Value("sender")).Replace("'", "''")
-                oBody = ToStr(oJProperty.Value("body")).Replace("'", "''")
+                oDateReceived = ToDate(ToStr(oJProperty.Value("date_received")), "")
+                oSender = ToStr(oJProperty.Value("sender"))
+                oBody = ToStr(oJProperty.Value("body"))
 
                 If oSmsId > 0 Then
                     Dim iMessageID As Long
