@@ -108,6 +108,7 @@ ErrorHandler:
         End If
 
         LogToAPI("Downloading file " & sURL)
+        IO.Directory.CreateDirectory(sSetupPath) ' A new install has no Setups folder yet
 
         If NetClient.DownloadFile(sURL, sSetupZipFile) Then
 

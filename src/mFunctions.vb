@@ -84,12 +84,13 @@ Module mFunctions
     End Function
 
     ''' <summary>
-    ''' The full path of a folder, ending with a separator as GetPathOnly gives it. "" stays "".
+    ''' The full path of a folder, ending with a separator as GetPathOnly gives it. A rooted path is
+    ''' kept as written, so that it still equals the paths built from it by concatenation. "" stays "".
     ''' </summary>
     Public Function GetAbsolutePath(ByVal sPath As String) As String
         If sPath = "" Then Return ""
-        sPath = IO.Path.GetFullPath(sPath)
-        If Not sPath.EndsWith(IO.Path.DirectorySeparatorChar) Then sPath &= IO.Path.DirectorySeparatorChar
+        If Not IO.Path.IsPathRooted(sPath) Then sPath = IO.Path.GetFullPath(sPath)
+        If Not sPath.EndsWith("\") And Not sPath.EndsWith("/") Then sPath &= IO.Path.DirectorySeparatorChar
         Return sPath
     End Function
 

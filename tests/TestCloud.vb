@@ -5,7 +5,7 @@
 Module TestCloud
 
     Public ReadOnly CloudState As String = If(Environment.GetEnvironmentVariable("VELLABEX_CLOUD"), "/tmp/vellabex-cloud") & "/"
-    Private ReadOnly Stubs As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs")) & "/"
+    Public ReadOnly Stubs As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs")) & "/"
     Private EventLogFolder As String
     Private EventsBound As Boolean
 
