@@ -29,13 +29,6 @@ Public Class ImagePlusTests
         Return IO.Directory.GetFiles(CloudState & "serve/images/H1/" & sFieldType, "*", IO.SearchOption.AllDirectories)
     End Function
 
-    Private Function NewDatabase(ByVal sFile As String, ByVal sSchema As String, ByVal sRows As String) As cDatabase
-        IO.File.WriteAllBytes(sFile, New Byte() {})
-        Dim oDB As cDatabase = OpenDatabaseFile(sFile)
-        oDB.ExecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sSchema)) & sRows, False, False)
-        Return oDB
-    End Function
-
     <Fact>
     Public Sub ImagesAreDownloadedAndFiledIntoBririFenJobs()
         Dim oPP As cBririFen = LoadImagePlusInstance("")

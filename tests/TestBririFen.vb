@@ -8,11 +8,7 @@ Module TestBririFen
         Dim sRoot As String = IO.Path.Combine(IO.Path.GetTempPath(), "vellabex-" & Guid.NewGuid.ToString("N")) & "/"
         IO.Directory.CreateDirectory(sRoot & "app")
         IO.Directory.CreateDirectory(sRoot & "sql")
-        IO.File.WriteAllBytes(sRoot & "sql/BririFen.db", New Byte() {})
-        Dim oDB As cDatabase = OpenDatabaseFile(sRoot & "sql/BririFen.db")
-        oDB.ExecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bririfen.sql")), False, False)
-        oDB.ExecuteNonQuery("INSERT INTO Jobs (EstNum, JobNum, Status, Rego) VALUES (1, 1, 'O', 'ABC 123'), (2, 2, 'O', 'XYZ1'), (3, 3, 'O', 'QQ22')", False, False)
-        oDB.Disconnect()
+        NewDatabase(sRoot & "sql/BririFen.db", "bririfen.sql", "INSERT INTO Jobs (EstNum, JobNum, Status, Rego) VALUES (1, 1, 'O', 'ABC 123'), (2, 2, 'O', 'XYZ1'), (3, 3, 'O', 'QQ22');").Disconnect()
         IO.File.WriteAllText(sRoot & "app/sql.xml", "<SQL><Client>SQLOLEDB</Client><Address>" & sRoot & "sql</Address><Database>BririFen</Database><Password>" & Encrypt("secret", "<ENCRYPTION_KEY>") & "</Password></SQL>")
         Return sRoot & "app/"
     End Function
@@ -31,6 +27,14 @@ Module TestBririFen
     Public Function LoadInstance() As cBririFen
         LoadInstances(NewInstallFolder())
         Return PPInstances(1)
+    End Function
+
+    ''' <summary>A new SQLite file made from one of the stand-in's schemas, with these rows.</summary>
+    Public Function NewDatabase(ByVal sFile As String, ByVal sSchema As String, ByVal sRows As String) As cDatabase
+        IO.File.WriteAllBytes(sFile, New Byte() {})
+        Dim oDB As cDatabase = OpenDatabaseFile(sFile)
+        oDB.ExecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sSchema)) & sRows, False, False)
+        Return oDB
     End Function
 
     ''' <summary>A SQLite file opened the way cDatabase opens AutoQuote's Jet files.</summary>
