@@ -181,10 +181,20 @@ Module mFunctions
 
     ''' <summary>
     ''' Asks the service control manager to stop this service, as Windows does for a service that
-    ''' ends its own run.
+    ''' ends its own run. Mono has none: under mono-service the service is stopped as mono-service
+    ''' stops it, by SIGTERM to its process. The caller waits until mono-service, after OnStop,
+    ''' aborts this thread, and the process then ends, so the caller's work goes no further.
     ''' </summary>
     Public Sub StopService()
         Try
+            If Environment.GetCommandLineArgs()(0).EndsWith("mono-service.exe") Then
+                Process.Start("kill", "-TERM " & Process.GetCurrentProcess.Id)
+                Try
+                    Threading.Thread.Sleep(Threading.Timeout.Infinite)
+                Finally
+                    Environment.Exit(0)
+                End Try
+            End If
             Using oService As New ServiceProcess.ServiceController("VELLABEX Service")
                 oService.Stop()
             End Using
