@@ -652,15 +652,8 @@ BadExit:
     Public Function AES_Encrypt(ByVal input As String, ByVal pass As String) As String
 
         Dim Result As String
-        Dim AES As New Security.Cryptography.RijndaelManaged
-        Dim Hash_AES As New Security.Cryptography.MD5CryptoServiceProvider
         Try
-            Dim hash(31) As Byte
-            Dim temp As Byte() = Hash_AES.ComputeHash(System.Text.ASCIIEncoding.ASCII.GetBytes(pass))
-            Array.Copy(temp, 0, hash, 0, 16)
-            Array.Copy(temp, 0, hash, 15, 16)
-            AES.Key = hash
-            AES.Mode = Security.Cryptography.CipherMode.ECB
+            Dim AES As Security.Cryptography.RijndaelManaged = AES_Cipher(pass)
             Dim DESEncrypter As Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
             Dim Buffer As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(input)
             Result = Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
@@ -668,6 +661,22 @@ BadExit:
             Result = ""
         End Try
         Return Result
+    End Function
+
+    ''' <summary>
+    ''' The cipher of AES_Encrypt, and of mFunctions.Decrypt that reverses it: the MD5 of the pass
+    ''' copied into a 32-byte key, ECB.
+    ''' </summary>
+    Public Function AES_Cipher(ByVal pass As String) As Security.Cryptography.RijndaelManaged
+        Dim AES As New Security.Cryptography.RijndaelManaged
+        Dim Hash_AES As New Security.Cryptography.MD5CryptoServiceProvider
+        Dim hash(31) As Byte
+        Dim temp As Byte() = Hash_AES.ComputeHash(System.Text.ASCIIEncoding.ASCII.GetBytes(pass))
+        Array.Copy(temp, 0, hash, 0, 16)
+        Array.Copy(temp, 0, hash, 15, 16)
+        AES.Key = hash
+        AES.Mode = Security.Cryptography.CipherMode.ECB
+        Return AES
     End Function
 
     Public Function AESDecrypt(ByVal ciphertext As String) As String

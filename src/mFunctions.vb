@@ -153,15 +153,8 @@ Module mFunctions
     Public Function Decrypt(ByVal sValue As String, ByVal sKey As String) As String
         If sValue = "" Then Return ""
         Try
-            Dim AES As New Security.Cryptography.RijndaelManaged
-            Dim hash(31) As Byte
-            Dim temp As Byte() = New Security.Cryptography.MD5CryptoServiceProvider().ComputeHash(Text.Encoding.ASCII.GetBytes(sKey))
-            Array.Copy(temp, 0, hash, 0, 16)
-            Array.Copy(temp, 0, hash, 15, 16)
-            AES.Key = hash
-            AES.Mode = Security.Cryptography.CipherMode.ECB
             Dim Buffer As Byte() = Convert.FromBase64String(sValue)
-            Return Text.Encoding.ASCII.GetString(AES.CreateDecryptor.TransformFinalBlock(Buffer, 0, Buffer.Length))
+            Return Text.Encoding.ASCII.GetString(API.AES_Cipher(sKey).CreateDecryptor.TransformFinalBlock(Buffer, 0, Buffer.Length))
         Catch ex As Exception
             Return ""
         End Try
