@@ -148,9 +148,10 @@ Module Cloud
                 If IsNumeric(sID) Then File.Delete(sFolder & CLng(sID) & ".json")
             Next
         End If
-        If Not Directory.Exists(sFolder) OrElse Directory.GetFiles(sFolder, "*.json").Length = 0 Then Return "[]"
+        Dim sFiles() As String = If(Directory.Exists(sFolder), Directory.GetFiles(sFolder, "*.json"), New String() {})
+        If sFiles.Length = 0 Then Return "[]"
         ' Each reply goes out as it is held, with its id added.
-        Return "{" & String.Join(",", Directory.GetFiles(sFolder, "*.json").Select(Function(f) SmsReply(Path.GetFileNameWithoutExtension(f), File.ReadAllText(f).Trim()))) & "}"
+        Return "{" & String.Join(",", sFiles.Select(Function(f) SmsReply(Path.GetFileNameWithoutExtension(f), File.ReadAllText(f).Trim()))) & "}"
     End Function
 
     Private Function SmsReply(ByVal sID As String, ByVal sReply As String) As String
