@@ -4,8 +4,15 @@
 ''' </summary>
 Module TestBririFen
 
+    ''' <summary>A new empty folder under the temp folder, ending with "/".</summary>
+    Public Function NewTempFolder() As String
+        Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "vellabex-" & Guid.NewGuid.ToString("N")) & "/"
+        IO.Directory.CreateDirectory(sFolder)
+        Return sFolder
+    End Function
+
     Public Function NewInstallFolder() As String
-        Dim sRoot As String = IO.Path.Combine(IO.Path.GetTempPath(), "vellabex-" & Guid.NewGuid.ToString("N")) & "/"
+        Dim sRoot As String = NewTempFolder()
         IO.Directory.CreateDirectory(sRoot & "app")
         IO.Directory.CreateDirectory(sRoot & "sql")
         NewDatabase(sRoot & "sql/BririFen.db", "bririfen.sql", "INSERT INTO Jobs (EstNum, JobNum, Status, Rego) VALUES (1, 1, 'O', 'ABC 123'), (2, 2, 'O', 'XYZ1'), (3, 3, 'O', 'QQ22');").Disconnect()

@@ -23,7 +23,7 @@ Module TestCloud
             If IO.Directory.Exists(CloudState & sFolder) Then IO.Directory.Delete(CloudState & sFolder, True)
             IO.Directory.CreateDirectory(CloudState & sFolder)
         Next
-        EventLogFolder = IO.Path.Combine(IO.Path.GetTempPath(), "vellabex-log-" & Guid.NewGuid.ToString("N"))
+        EventLogFolder = NewTempFolder()
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & EventLogFolder)
         EventsLog = New EventLog With {.Source = "VELLABEX Service"}
         If Not EventsBound Then BindEvents()

@@ -7,7 +7,7 @@ Public Class UpdateTests
     ''' <summary>A stand-in program from stubs/, built once a run for each version.</summary>
     Private Shared Function StandIn(ByVal sProject As String, Optional ByVal sVersion As String = "1.0.0") As String
         If Not StandIns.ContainsKey(sProject & sVersion) Then
-            Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "vellabex-" & Guid.NewGuid.ToString("N")) & "/"
+            Dim sFolder As String = NewTempFolder()
             Process.Start(New ProcessStartInfo("dotnet", "build """ & Stubs & sProject & """ -c Release -p:Version=" & sVersion & " -o """ & sFolder & """") With {.UseShellExecute = False}).WaitForExit()
             StandIns(sProject & sVersion) = sFolder & sProject & ".exe"
         End If
@@ -26,8 +26,7 @@ Public Class UpdateTests
     End Sub
 
     Private Shared Function NewFile(ByVal sName As String, ByVal iBytes As Integer) As String
-        Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "vellabex-" & Guid.NewGuid.ToString("N"), sName)
-        IO.Directory.CreateDirectory(GetPathOnly(sFile))
+        Dim sFile As String = NewTempFolder() & sName
         Dim bBytes(iBytes - 1) As Byte
         Call New Random().NextBytes(bBytes)
         IO.File.WriteAllBytes(sFile, bBytes)
