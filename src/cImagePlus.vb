@@ -694,6 +694,7 @@ ErrorHandler:
                                                 dRecordInsert("QTNNO") = iSuffix
                                                 dRecordInsert("SUBQUOTE") = 0
                                                 dRecordInsert("REMARKS") = dJobInfo("JobDetails.Notes")
+                                                iRecQ3 = dbFQ.UpdateRSRow("", "QUOTE3", dRecordInsert)
                                             End If
 
                                             dRecordInsert = New Dictionary(Of String, String)

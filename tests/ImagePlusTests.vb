@@ -100,6 +100,7 @@ Public Class ImagePlusTests
         Dim lCustomer As Long = oFQ.GetFieldValue("CUST_ID", "CAR", "REGO='NEW 1'")
         Assert.Equal("Jo Bloggs", oFQ.GetFieldValue("NAME", "CUSTOMER", "CUST_ID=" & lCustomer))
         Assert.Equal("NEW 1", oFQ.GetFieldValue("REGO", "QUOTE1", "QTNNO='1235'"))
+        Assert.Equal("Rear bumper", oFQ.GetFieldValue("REMARKS", "QUOTE3", "QTNNO='1235' AND SUBQUOTE=0"))
     End Sub
 
     <Fact>
@@ -117,6 +118,7 @@ Public Class ImagePlusTests
         Assert.Equal(1, oFQ.RecordCount("QUOTE1"))
         Assert.Equal(1, oFQ.RecordCount("CUSTOMER"))
         Assert.Equal(0, oFQ.RecordCount("UNMODEL"))
+        Assert.Equal(0, oFQ.RecordCount("QUOTE3"))
         Assert.Empty(IO.Directory.GetFiles(sFolder & "fq/images"))
     End Sub
 
