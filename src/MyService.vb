@@ -54,6 +54,8 @@ Public Class MyService
     Protected Overrides Sub OnStop()
         ' Add code here to perform any tear-down necessary to stop your service.
         WriteEventLog("VELLABEX Service Stopped", EventLogEntryType.Warning, "")
+        TimerEvents.Stop()
+        TimerCloud.Stop()
 
     End Sub
 
@@ -80,11 +82,11 @@ Public Class MyService
     End Sub
 
     ''' <summary>
-    ''' On Error Resume Next skips any failing step, so the flag reset and timer restart at the end
-    ''' are still reached.
+    ''' A failing step is logged and ends the tick at EndEvents, so the flag reset and timer restart
+    ''' at the end are still reached.
     ''' </summary>
     Private Sub DoEvents(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        On Error Resume Next
+        On Error GoTo ErrPtr
 
         If EventTimerRunning Then Exit Sub
         EventTimerRunning = True
@@ -92,8 +94,9 @@ Public Class MyService
         ' Stopped while working, so the next tick counts from the end of this one.
         TimerEvents.Stop()
 
-        ' First check to see if anything has changed in the config
-        If File.GetLastWriteTime(IniFile.IniFilePath) <> IniFile.LastModified Then
+        ' First check to see if anything has changed in the config. Before the first load there is
+        ' no ini path yet, and the settings load anyway.
+        If VariablesSet AndAlso File.GetLastWriteTime(IniFile.IniFilePath) <> IniFile.LastModified Then
             ' If has been used by something, then show the event
             If IniFile.LastModified <> DateTime.MinValue Then WriteEventLog("Config file modified", EventLogEntryType.Warning, "")
             VariablesSet = False
@@ -163,7 +166,7 @@ RunEvents:
                             Dim _d As Date = New Date(Now.Year, Now.Month, Now.Day, Settings.BackupTime.Hour, Settings.BackupTime.Minute, 0)
 
                             If .AppVar.LastBackupDateTime < _d And Now >= _d Then
-                                If Settings.BackupDay(ToDateStr(Now, "ddd", "")) Then
+                                If Settings.BackupDay(ToDateStr(Now, "ddd", "en-US")) Then
                                     RunBackup(.AppVar)
                                 End If
                             End If
@@ -198,6 +201,7 @@ RunEvents:
             Next
         End If
 
+EndEvents:
         If FirstTimeRunning Then TimerEvents.Interval = 20000
 
         FirstTimeRunning = False
@@ -205,6 +209,11 @@ RunEvents:
         ' Cleared before Start so the next tick is not skipped.
         EventTimerRunning = False
         TimerEvents.Start()
+        Exit Sub
+
+ErrPtr:
+        ShowError(Err)
+        Resume EndEvents
 
     End Sub
 
@@ -212,7 +221,7 @@ RunEvents:
     ''' Parameterless handler. Relaxed delegate conversion lets it bind to Elapsed.
     ''' </summary>
     Private Sub DoCloudEvents()
-        On Error Resume Next
+        On Error GoTo ErrPtr
 
         ' Returns before the guard and Stop, so the timer keeps firing until settings load.
         If Not VariablesSet Then Exit Sub
@@ -271,11 +280,16 @@ RunEvents:
             WriteEventLog("No PP instances detected", EventLogEntryType.Warning, "")
         End If
 
-' Reached on every path, including offline, so the guard is always cleared and the timer
-' restarted.
+' Reached on every path, including offline and a failing step, so the guard is always cleared
+' and the timer restarted.
 EndEvents:
         CloudTimerRunning = False
         TimerCloud.Start()
+        Exit Sub
+
+ErrPtr:
+        ShowError(Err)
+        Resume EndEvents
 
     End Sub
 

@@ -430,6 +430,9 @@ ErrorHandler:
 
                     RaiseEvent StatusUpdated(IIf(sResponseJson <> "", sResponseJson, "No response received"), StatusTypes.Issue, StatusReferrers.CloudSync)
 
+                    ' Not synced, so the rows go back into the queue for the next run.
+                    PP.DB.ExecuteNonQuery("UPDATE CloudQueue SET IsProcessing=0 FROM CloudQueue [Q] WHERE " & sWhereClause, True, True)
+
                 End If
 
             End If
@@ -582,6 +585,7 @@ ErrorHandler:
                 Else
 
                     RaiseEvent StatusUpdated(IIf(sResponseJson <> "", sResponseJson, "No response received"), StatusTypes.Issue, StatusReferrers.TrackPlus)
+                    Exit Sub
 
                 End If
 
@@ -589,6 +593,7 @@ ErrorHandler:
 
         Catch ex As Exception
             RaiseEvent StatusUpdated(IIf(sResponseJson <> "", sResponseJson, "Failed to push data"), StatusTypes.Issue, StatusReferrers.TrackPlus)
+            Exit Sub
 
         End Try
 
@@ -613,7 +618,7 @@ BadExit:
         jsonSerialise.ObjectCreationHandling = Newtonsoft.Json.ObjectCreationHandling.Auto
         jsonSerialise.MissingMemberHandling = Newtonsoft.Json.MissingMemberHandling.Ignore
         jsonSerialise.StringEscapeHandling = Newtonsoft.Json.StringEscapeHandling.EscapeHtml
-        jsonSerialise.DateFormatString = "yyyy-MM-dd hh:mm:ss"
+        jsonSerialise.DateFormatString = "yyyy-MM-dd HH:mm:ss"
 
         If TypeOf tableOrDataset Is DataTable Then
             jsonSerialise.Converters.Add(New Newtonsoft.Json.Converters.DataTableConverter())

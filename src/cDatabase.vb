@@ -218,10 +218,12 @@ ErrPtr:
                 DB.Open()
             End If
         End If
-        If sMessage <> "" And bShowErrors Then
-            'disconnect and raise error
-            Call Disconnect()
-            RaiseEvent Database_Message(sMessage, True)
+        If sMessage <> "" Then
+            If bShowErrors Then
+                'disconnect and raise error
+                Call Disconnect()
+                RaiseEvent Database_Message(sMessage, True)
+            End If
             Return False
         End If
         Return True
@@ -284,7 +286,7 @@ ErrPtr:
         Set(ByVal value As String)
             On Error Resume Next
 
-            If ExecuteNonQuery("UPDATE Config SET " & IIf(Me.Version >= 2.5, "Modified=GETDATE(),", "") & "Data='" & Replace(value, "'", "''") & "' WHERE Name LIKE '" & Replace(sName, "'", "''") & "'") < 1 Then RaiseEvent Database_Message("Could not save config value for '" & sName & "'", True)
+            If ExecuteNonQuery("UPDATE Config SET " & IIf(Me.Version >= 2.5, "Modified=GETDATE(),", "") & "Data='" & Replace(value, "'", "''") & "' WHERE Name='" & Replace(sName, "'", "''") & "'") < 1 Then RaiseEvent Database_Message("Could not save config value for '" & sName & "'", True)
         End Set
     End Property
 
@@ -381,6 +383,8 @@ ErrPtr:
 
         'if the adapter is not supplied then use the global adapter
         If oleDBAdapter Is Nothing Then oleDBAdapter = DBAdapter
+        'without a name the table takes the adapter's default source table name
+        If sSelectTable = "" Then sSelectTable = "Table"
 
         'init the oledb adapter and the commands within it that underpin it
         oleDBAdapter = New OleDbDataAdapter
@@ -654,7 +658,7 @@ ErrPtr:
             If ivValue > 0 Then Return ivValue
 
             'caller wanted a new row but didnt specify a row so query the inserted row and return it
-            ivValue = GetInsertedID()
+            If bInsert Then ivValue = GetInsertedID()
             If ivValue > 0 Then Return ivValue
 
             'otherwise just return the number of rows affected
@@ -690,6 +694,7 @@ ErrPtr:
         Dim iCount As Integer
 
         dataTableDeletingFrom = OpenTable("*", sTable, sWhere)
+        If dataTableDeletingFrom Is Nothing Then Return False
         iCount = dataTableDeletingFrom.Rows.Count
 
         If iCount < 1 Then
@@ -754,7 +759,7 @@ ErrPtr:
         If sOrderBy <> "" Then sSQL = sSQL & " ORDER BY " & sOrderBy
 
         oScalar = ExecuteScalar(sSQL, True, True)
-        If oScalar.GetType.ToString = "System.DBNull" Then oScalar = ""
+        If oScalar Is Nothing OrElse oScalar.GetType.ToString = "System.DBNull" Then oScalar = ""
 
         Return oScalar
     End Function
@@ -762,7 +767,7 @@ ErrPtr:
     Public Function GetFieldType(ByVal sSelectField As String, ByVal sTable As String) As String
         'returns the data type of a given field
         Dim dt As DataTable
-        dt = OpenTable(sSelectField, sTable, "", "")
+        dt = OpenTable("TOP 1 " & sSelectField, sTable, "", "")
         If dt.Rows.Count = 1 Then
             Return dt.Rows(0).Item(0).GetType().ToString
         Else
@@ -779,7 +784,7 @@ ErrPtr:
         Dim sSQL As String
 
         sSQL = "UPDATE " & sTable & " SET " & sSelectField & "=(" & sSelectField _
-            & "+'" & dOffsetValue & "')"
+            & "+'" & dOffsetValue.ToString(Globalization.CultureInfo.InvariantCulture) & "')"
         If sWhere <> "" Then sSQL = sSQL & " WHERE " & sWhere
 
         Return ExecuteNonQuery(sSQL) > 0
@@ -839,7 +844,8 @@ ErrPtr:
         'execute the instructions that tell an sql server to restore a database
         'this is a syncronous action that returns on completion (or error)
         ExecuteNonQuery("ALTER DATABASE " & sSafeDBName & " SET SINGLE_USER WITH ROLLBACK IMMEDIATE")
-        ExecuteNonQuery("RESTORE DATABASE " & sSafeDBName & " FROM DISK='" & sSafeFile & "' WITH REPLACE")
+        'a failed statement gives 0 rows, where a restore gives -1
+        Dim bRestored As Boolean = (ExecuteNonQuery("RESTORE DATABASE " & sSafeDBName & " FROM DISK='" & sSafeFile & "' WITH REPLACE") <> 0)
         ExecuteNonQuery("ALTER DATABASE " & sSafeDBName & " SET MULTI_USER")
 
         'cleanup temp backup file
@@ -847,8 +853,13 @@ ErrPtr:
             IO.File.Delete(sNewFile)
         End If
 
-        'database restored so now reconnect to it
+        'reconnect to the database, restored or not
         OwnerPPInstance.OpenConnection()
+
+        If Not bRestored Then
+            sMessage = "Failed to restore the database"
+            GoTo RestoreFailed
+        End If
 
         If bShowMessages Then RaiseEvent Database_Message("Database restored successfully", False)
         Return True

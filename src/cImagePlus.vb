@@ -562,6 +562,8 @@ NextField:
         Return Me.DoMoveLocalImages(dImageInsert)
 
 ErrorHandler:
+        If dbAQ IsNot Nothing Then dbAQ.Disconnect()
+        If dbAQNotes IsNot Nothing Then dbAQNotes.Disconnect()
         RaiseEvent StatusUpdated(Me.StatusPrefix & Err.Description, cAPI.StatusTypes.Warning)
 
     End Function
@@ -774,7 +776,8 @@ ErrorHandler:
                                         End If
                                     End If
                                 End If
-                                sEstNumSQL = "SELECT MAX(QTNNO) FROM QUOTE1 WHERE "
+                                ' QTNNO is text, so the cast keeps "1000" above "999".
+                                sEstNumSQL = "SELECT MAX(CAST(QTNNO AS int)) FROM QUOTE1 WHERE "
                                 Select Case sFieldType
                                     Case "estnum"
                                         sEstNumSQL &= "QTNNO='" & sFieldValue & "'"
@@ -838,9 +841,11 @@ NextField:
             End If
         Next
 
+        dbFQ.Disconnect()
         Return Me.DoMoveLocalImages(dImageInsert)
 
 ErrorHandler:
+        If dbFQ IsNot Nothing Then dbFQ.Disconnect()
         RaiseEvent StatusUpdated(Me.StatusPrefix & Err.Description, cAPI.StatusTypes.Warning)
 
     End Function

@@ -91,6 +91,13 @@ L0:
         Dim wr As HttpWebRequest = WebRequest.Create(sURL)
         wr.AutomaticDecompression = DecompressionMethods.Deflate + DecompressionMethods.GZip
 
+        ' Headers go before the POST body, which sends the request.
+        If dHEADERS IsNot Nothing Then
+            For Each oKeyValuePair In dHEADERS
+                wr.Headers.Add(oKeyValuePair.Key, oKeyValuePair.Value)
+            Next
+        End If
+
         If dPOST IsNot Nothing Then
             Dim sPostData = ""
 
@@ -108,12 +115,6 @@ L0:
             Dim datastream As Stream = wr.GetRequestStream()
             datastream.Write(byteArray, 0, byteArray.Length)
             datastream.Close()
-        End If
-
-        If dHEADERS IsNot Nothing Then
-            For Each oKeyValuePair In dHEADERS
-                wr.Headers.Add(oKeyValuePair.Key, oKeyValuePair.Value)
-            Next
         End If
 
         Try
@@ -226,6 +227,8 @@ L0:
 		Dim response As WebResponse = request.GetResponse()
 		Dim reader As New StreamReader(response.GetResponseStream())
 		Dim sServerResponse As String = reader.ReadToEnd()
+		reader.Close()
+		response.Close()
 		dataStream.Close()
 		request = Nothing
 
@@ -306,9 +309,9 @@ L0:
 		chunkLen = fileStream.Read(chunk, 0, chunk.Length)
 		Do While chunkLen <> 0
 			dataStream.Write(chunk, 0, chunkLen)
+			uploadedBytes += chunkLen
 			chunkLen = fileStream.Read(chunk, 0, chunk.Length)
 
-			uploadedBytes += chunkLen
 			If oFunction IsNot Nothing Then oFunction(uploadedBytes)
 
 			RaiseEvent DoApplicationEvents()
@@ -317,6 +320,8 @@ L0:
 		Dim response As WebResponse = request.GetResponse()
 		Dim reader As New StreamReader(response.GetResponseStream())
 		Dim serverResponse As String = reader.ReadToEnd()
+		reader.Close()
+		response.Close()
 		dataStream.Close()
 		fileStream.Close()
 		request = Nothing
@@ -324,6 +329,7 @@ L0:
 		Return serverResponse
 
 L0:
+		If fileStream IsNot Nothing Then fileStream.Close()
 		ShowError(Err, "")
 		InternetDisconnected = CheckInternetDisconnected()
 	End Function

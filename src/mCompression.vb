@@ -13,18 +13,20 @@ Module mCompression
         ' An archive of 1024 bytes or less counts as failure even if it saved.
         Return (GetFileSize(destinationFile) > 1024)
 Err_Handler:
+        If oZip IsNot Nothing Then oZip.Dispose()
         If Err.Number Then Call ShowError(Err, "")
         Return False
     End Function
 
     Public Function ExtractFile(sourceFile As String, destinationPath As String) As System.Collections.ArrayList
         Dim arrayList As New System.Collections.ArrayList
+        Dim zip As Ionic.Zip.ZipFile = Nothing
         Try
             If Not IO.File.Exists(sourceFile) Then Return arrayList
             Dim basePath As String = IO.Path.GetFullPath(If(String.IsNullOrEmpty(destinationPath), ".", destinationPath))
             ' The trailing separator stops "C:\out" from matching "C:\out2\x" in the prefix check.
             If Not basePath.EndsWith(IO.Path.DirectorySeparatorChar) Then basePath &= IO.Path.DirectorySeparatorChar
-            Dim zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(sourceFile)
+            zip = Ionic.Zip.ZipFile.Read(sourceFile)
             Dim entry As ZipEntry
             For Each entry In zip
                 Dim targetPath As String = IO.Path.GetFullPath(IO.Path.Combine(basePath, entry.FileName.Replace("/", "\")))
@@ -36,6 +38,7 @@ Err_Handler:
             Next
             zip.Dispose()
         Catch ex As Exception
+            If zip IsNot Nothing Then zip.Dispose()
             ShowException(ex)
         End Try
         Return arrayList

@@ -84,7 +84,7 @@ Module mGlobal
         ' Set defaults for booleans
         Settings.LogAll = ToBool(IniFile.GetValue("Server Tool", "LogAll", False))
         Settings.DebugMode = ToBool(IniFile.GetValue("Server Tool", "DebugMode", False))
-        Settings.ManualConfig = ToBool(IniFile.GetValue("Server Tool", "ManualConfig", False))
+        Settings.ManualConfig = ToBool(IniFile.GetValue("Global", "ManualConfig", False))
 
         Settings.PPPaths = IniFile.GetValue("Global", "PPPaths", "")
         Settings.IniVersion = ToDec(IniFile.GetValue("Server Tool", "Version", 0), -1)
@@ -105,8 +105,8 @@ Module mGlobal
         Settings.UpdateCheckTime = ToDate(String.Concat("2000-01-01", " ", IniFile.GetValue("Server Tool", "UpdateCheckTime", "18:00")), "")
 
         Settings.BackupEnabled = ToBool(IniFile.GetValue("Server Tool", "BackupEnabled", True))
-        ' These keys must match what ToDateStr(Now, "ddd", "") returns in DoEvents, or the lookup
-        ' there fails.
+        ' These keys must match what ToDateStr(Now, "ddd", "en-US") returns in DoEvents, or the
+        ' lookup there fails.
         Settings.BackupDay = New Dictionary(Of String, Boolean)
         Settings.BackupDay("Mon") = ToBool(IniFile.GetValue("Server Tool", "BackupMon", True))
         Settings.BackupDay("Tue") = ToBool(IniFile.GetValue("Server Tool", "BackupTue", True))

@@ -194,7 +194,8 @@ Module mGlobalShared
             ' The normalised path is the key in both ActivePPPathsCol and PPInstances, so the
             ' cleanup loop below compares like with like.
             sPPPath = GetAbsolutePath(sPPPath)
-            If System.IO.Directory.Exists(sPPPath) Then
+            ' Paths written in other forms, such as with a trailing separator, are one folder.
+            If System.IO.Directory.Exists(sPPPath) And Not ActivePPPathsCol.Contains(sPPPath) Then
                 'The path is populated and exists in the installed programs
                 ActivePPPathsCol.Add(sPPPath, sPPPath)
                 'Add a PP instance if it's new (also fixes issues when paths are manually added to the config.ini file)

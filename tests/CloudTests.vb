@@ -38,6 +38,7 @@ Public Class CloudTests
         Enable("syncCloudData", "C1")
         Serve("syncCloudData.json", "[{""query"": ""UPDATE Jobs SET Status='S' WHERE ID=1"", ""report_affected"": true}]")
         oPP.AppVar.DB.ExecuteNonQuery("INSERT INTO CloudQueue (TableName, RowID, Action) VALUES ('Jobs', '1', 'INS'), ('Config', 'DBVersion', 'UPD'), ('Jobs', '3', 'DEL'), ('Notes', '4', 'SDEL'), ('Jobs', '99', 'UPD')")
+        oPP.AppVar.DB.ExecuteNonQuery("UPDATE Config SET Modified='2026-12-01 15:30:00' WHERE Name='DBVersion'")
 
         API.SyncDataToCloud(oPP, oPP.AppVar)
 
@@ -47,6 +48,7 @@ Public Class CloudTests
         Assert.Equal("4", oUpload("SDEL")("Data")(0)("RowIDs").ToString)
         Assert.Equal("ABC 123", oUpload("INS")("Jobs")(0)("Rego").ToString)
         Assert.Equal("2.50", oUpload("UPD")("Config")(0)("Data").ToString)
+        Assert.Equal("2026-12-01 15:30:00", oUpload("UPD")("Config")(0)("Modified").ToString)
         ' A queued row that its table no longer holds is left out.
         Assert.Empty(oUpload("UPD")("Jobs"))
         Assert.Equal("S", oPP.AppVar.DB.GetFieldValue("Status", "Jobs", "ID=1"))
@@ -55,13 +57,20 @@ Public Class CloudTests
     End Sub
 
     <Fact>
-    Public Sub SyncDataToCloudNotEnabledLeavesTheQueue()
+    Public Sub SyncDataToCloudNotEnabledOrFailingLeavesTheQueue()
         Dim oPP As cBririFen = LoadCloudInstance()
         oPP.AppVar.DB.ExecuteNonQuery("INSERT INTO CloudQueue (TableName, RowID, Action) VALUES ('Jobs', '1', 'INS')")
 
         API.SyncDataToCloud(oPP, oPP.AppVar)
 
         Assert.Contains("syncCloudData is not enabled for client C1", EventLogText())
+        Assert.Equal(1, oPP.AppVar.DB.RecordCount("CloudQueue", "IsProcessing=0"))
+
+        ' The cloud fails the upload: the row waits for the next run.
+        Enable("syncCloudData", "C1")
+        Serve("syncCloudData.json", "not a list")
+        API.SyncDataToCloud(oPP, oPP.AppVar)
+        Assert.Single(IO.Directory.GetFiles(CloudState & "received", "syncCloudData-*.json"))
         Assert.Equal(1, oPP.AppVar.DB.RecordCount("CloudQueue", "IsProcessing=0"))
     End Sub
 
@@ -124,14 +133,23 @@ Public Class CloudTests
     End Sub
 
     <Fact>
-    Public Sub PushDataToTrackPlusNotEnabledPushesNothing()
+    Public Sub PushDataToTrackPlusNotEnabledOrFailingRecordsNoPush()
         Dim oPP As cBririFen = LoadCloudInstance()
         oPP.Features.TrackPlus = True
+        oPP.AppVar.LastTrackPlusPushDateTime = DateTime.MinValue
 
         API.PushDataToTrackPlus(oPP, oPP.AppVar, DateTime.MinValue)
 
         Assert.Contains("This feature has not been enabled for this account", EventLogText())
         Assert.False(IO.File.Exists(CloudState & "received/pushDataToTrackPlus-1.json"))
+
+        ' The cloud fails the upload: the push is tried again on the next tick.
+        Enable("pushDataToTrackPlus", "C1")
+        Serve("pushDataToTrackPlus-check.json", "[{""query"": ""SELECT ID FROM Jobs"", ""push_back"": true, ""table"": ""jobs""}]")
+        Serve("pushDataToTrackPlus.json", "not a list")
+        API.PushDataToTrackPlus(oPP, oPP.AppVar, DateTime.MinValue)
+        Assert.True(IO.File.Exists(CloudState & "received/pushDataToTrackPlus-1.json"))
+        Assert.Equal(DateTime.MinValue, oPP.AppVar.LastTrackPlusPushDateTime)
     End Sub
 
 End Class

@@ -73,6 +73,10 @@ Public Class DatabaseTests
         Assert.True(oPP.AppVar.DB.ConnectedOk)
         Assert.Equal(3, oPP.AppVar.DB.RecordCount("Jobs"))
         Assert.Empty(IO.Directory.GetFiles(oPP.AppVar.BackupPath, "*.bak"))
+
+        ' A backup that the server cannot restore is reported, and the database stays in use.
+        Assert.False(oPP.AppVar.DB.RestoreDatabase(oPP.AppVar.BackupPath & "missing.bak", "BririFen", False))
+        Assert.Equal(3, oPP.AppVar.DB.RecordCount("Jobs"))
     End Sub
 
     <Fact>
@@ -105,6 +109,8 @@ Public Class DatabaseTests
         Assert.Equal(2L, oDB.UpdateRSRow("ID=2", "Notes", dFields))
         Assert.Equal("Changed", oDB.GetFieldValue("Details", "Notes", "ID=2"))
         Assert.Equal(0L, oDB.UpdateRSRow("ID=9", "Notes", dFields))
+        ' A filter that is no single ID gives the rows updated, not the last identity.
+        Assert.Equal(1L, oDB.UpdateRSRow("Details='Changed'", "Notes", dFields))
 
         ' Config has no identity column: the count of rows inserted comes back.
         Assert.Equal(1L, oDB.UpdateRSRow("", "Config", New Dictionary(Of String, String) From {{"Name", "Extra"}, {"Data", "1"}}))

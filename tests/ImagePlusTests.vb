@@ -84,7 +84,7 @@ Public Class ImagePlusTests
     Public Sub ImagesAreFiledIntoFlexiQuote()
         Dim sFolder As String = NewInstallFolder()
         IO.Directory.CreateDirectory(sFolder & "fq/images")
-        NewDatabase(sFolder & "fq/FlexiQuote.db", "flexiquote.sql", "INSERT INTO QUOTE1 (QTNNO, SUBQUOTE, REGO) VALUES ('1234', 0, 'ABC 123'), ('999', 0, 'XYZ9'); INSERT INTO CUSTOMER (NAME) VALUES ('First');").Disconnect()
+        NewDatabase(sFolder & "fq/FlexiQuote.db", "flexiquote.sql", "INSERT INTO QUOTE1 (QTNNO, SUBQUOTE, REGO) VALUES ('1234', 0, 'ABC 123'), ('998', 0, 'ABC 123'), ('999', 0, 'XYZ9'); INSERT INTO CUSTOMER (NAME) VALUES ('First');").Disconnect()
         IO.File.WriteAllText(sFolder & "fq/images/1234_2007.jpg", "")
         Dim oPP As cBririFen = LoadImagePlusInstance("FlexiQuote", "SQLOLEDB|" & sFolder & "fq|||FlexiQuote||", sFolder & "fq/images")
         ServeImage("rego/ABC123/1.jpg")
