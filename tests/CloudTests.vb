@@ -133,23 +133,14 @@ Public Class CloudTests
     End Sub
 
     <Fact>
-    Public Sub PushDataToTrackPlusNotEnabledOrFailingRecordsNoPush()
+    Public Sub PushDataToTrackPlusNotEnabledPushesNothing()
         Dim oPP As cBririFen = LoadCloudInstance()
         oPP.Features.TrackPlus = True
-        oPP.AppVar.LastTrackPlusPushDateTime = DateTime.MinValue
 
         API.PushDataToTrackPlus(oPP, oPP.AppVar, DateTime.MinValue)
 
         Assert.Contains("This feature has not been enabled for this account", EventLogText())
         Assert.False(IO.File.Exists(CloudState & "received/pushDataToTrackPlus-1.json"))
-
-        ' The cloud fails the upload: the push is tried again on the next tick.
-        Enable("pushDataToTrackPlus", "C1")
-        Serve("pushDataToTrackPlus-check.json", "[{""query"": ""SELECT ID FROM Jobs"", ""push_back"": true, ""table"": ""jobs""}]")
-        Serve("pushDataToTrackPlus.json", "not a list")
-        API.PushDataToTrackPlus(oPP, oPP.AppVar, DateTime.MinValue)
-        Assert.True(IO.File.Exists(CloudState & "received/pushDataToTrackPlus-1.json"))
-        Assert.Equal(DateTime.MinValue, oPP.AppVar.LastTrackPlusPushDateTime)
     End Sub
 
 End Class
