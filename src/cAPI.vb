@@ -211,7 +211,7 @@ ErrorHandler:
 
                     oTableName = "Messages"
 
-                    dFields("SendDate") = ToDateStr(oDateReceived, "yyyy-MM-dd HH:mm:ss", "")
+                    dFields("SendDate") = ToDateStr(oDateReceived, DTDBFull, "")
                     dFields("SenderDeviceName") = Left(oSender, 50)
                     dFields("SenderID") = ToLng(MsgRow("RecipientID"))
                     dFields("RecipientID") = ToLng(MsgRow("SenderID"))
@@ -237,8 +237,8 @@ ErrorHandler:
                     End If
 
                     dFields("SmsID") = oSmsId
-                    dFields("DateTimeSentReceived") = ToDateStr(oDateReceived, "yyyy-MM-dd HH:mm:ss", "")
-                    dFields("DateSentReceived") = ToDateStr(oDateReceived, "yyyy-MM-dd", "")
+                    dFields("DateTimeSentReceived") = ToDateStr(oDateReceived, DTDBFull, "")
+                    dFields("DateSentReceived") = ToDateStr(oDateReceived, DTDB, "")
                     dFields("MessageType") = CStr(CommPhoneLogType.SMS)
                     dFields("Sender") = oSender
                     dFields("Receiver") = ""
@@ -267,7 +267,7 @@ ErrorHandler:
         End If
 
         PP.LastSmsCheckDateTime = Now
-        WriteReg("LastSmsCheckDateTime", ToDateStr(PP.LastSmsCheckDateTime, "yyyy-MM-dd HH:mm:ss", ""), "Software\BririFen Software\Server Tool", RegistryRootTypes.HKLM)
+        WriteReg("LastSmsCheckDateTime", ToDateStr(PP.LastSmsCheckDateTime, DTDBFull, ""), "Software\BririFen Software\Server Tool", RegistryRootTypes.HKLM)
 
     End Sub
 
@@ -444,7 +444,7 @@ ErrorHandler:
         End If
 
         PP.LastCloudSyncDateTime = Now
-        WriteReg("LastCloudSyncDateTime", ToDateStr(PP.LastCloudSyncDateTime, "yyyy-MM-dd HH:mm:ss", ""), "Software\BririFen Software\Server Tool", RegistryRootTypes.HKLM)
+        WriteReg("LastCloudSyncDateTime", ToDateStr(PP.LastCloudSyncDateTime, DTDBFull, ""), "Software\BririFen Software\Server Tool", RegistryRootTypes.HKLM)
 
     End Sub
 
@@ -457,7 +457,7 @@ ErrorHandler:
 
         Try
 
-            sResponseJson = NetClient.GetResponseFromURL(Settings.LogAll, "https://api.bririfen.com.au/?request=pushDataToTrackPlus&check=1&dateFrom=" & IIf(dtFrom = Nothing, "", ToDateStr(dtFrom, "yyyy-MM-dd", "")), False, Nothing, Nothing, Nothing)
+            sResponseJson = NetClient.GetResponseFromURL(Settings.LogAll, "https://api.bririfen.com.au/?request=pushDataToTrackPlus&check=1&dateFrom=" & IIf(dtFrom = Nothing, "", ToDateStr(dtFrom, DTDB, "")), False, Nothing, Nothing, Nothing)
             Dim oJsonResponse As Newtonsoft.Json.Linq.JObject = ToJson(sResponseJson)
 
             If oJsonResponse Is Nothing Then
@@ -599,7 +599,7 @@ ErrorHandler:
 
 SaveTime:
         PP.LastTrackPlusPushDateTime = Now
-        WriteReg("LastTrackerPushDateTime", ToDateStr(PP.LastTrackPlusPushDateTime, "yyyy-MM-dd HH:mm:ss", ""), "Software\BririFen Software\Server Tool", RegistryRootTypes.HKLM)
+        WriteReg("LastTrackerPushDateTime", ToDateStr(PP.LastTrackPlusPushDateTime, DTDBFull, ""), "Software\BririFen Software\Server Tool", RegistryRootTypes.HKLM)
 
 BadExit:
 
@@ -618,7 +618,7 @@ BadExit:
         jsonSerialise.ObjectCreationHandling = Newtonsoft.Json.ObjectCreationHandling.Auto
         jsonSerialise.MissingMemberHandling = Newtonsoft.Json.MissingMemberHandling.Ignore
         jsonSerialise.StringEscapeHandling = Newtonsoft.Json.StringEscapeHandling.EscapeHtml
-        jsonSerialise.DateFormatString = "yyyy-MM-dd HH:mm:ss"
+        jsonSerialise.DateFormatString = DTDBFull
 
         If TypeOf tableOrDataset Is DataTable Then
             jsonSerialise.Converters.Add(New Newtonsoft.Json.Converters.DataTableConverter())

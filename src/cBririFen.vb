@@ -84,16 +84,16 @@ Public Class cBririFen
         Dim sLastBackupDateTime As String = ReadReg("LastBackupDateTime", Nothing, "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
         ' An empty registry value leaves the date as Nothing, which is Date.MinValue. Stored
         ' values use the form yyyy-MM-dd HH:mm:ss.
-        AppVar.LastBackupDateTime = IIf(sLastBackupDateTime = "", Nothing, ToDate(sLastBackupDateTime, "yyyy-MM-dd HH:mm:ss"))
+        AppVar.LastBackupDateTime = IIf(sLastBackupDateTime = "", Nothing, ToDate(sLastBackupDateTime, DTDBFull))
         Dim sLastUpdateCheckDateTime As String = ReadReg("LastUpdateCheckDateTime", Nothing, "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
-        AppVar.LastUpdateCheckDateTime = IIf(sLastUpdateCheckDateTime = "", Nothing, ToDate(sLastUpdateCheckDateTime, "yyyy-MM-dd HH:mm:ss"))
+        AppVar.LastUpdateCheckDateTime = IIf(sLastUpdateCheckDateTime = "", Nothing, ToDate(sLastUpdateCheckDateTime, DTDBFull))
         Dim sLastCloudSyncDateTime As String = mFunctions.ReadReg("LastCloudSyncDateTime", Nothing, "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
-        AppVar.LastCloudSyncDateTime = IIf(sLastCloudSyncDateTime = "", Nothing, ToDate(sLastCloudSyncDateTime, "yyyy-MM-dd HH:mm:ss"))
+        AppVar.LastCloudSyncDateTime = IIf(sLastCloudSyncDateTime = "", Nothing, ToDate(sLastCloudSyncDateTime, DTDBFull))
         Dim sLastSmsCheckDateTime As String = mFunctions.ReadReg("LastSmsCheckDateTime", Nothing, "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
-        AppVar.LastSmsCheckDateTime = IIf(sLastSmsCheckDateTime = "", Nothing, ToDate(sLastSmsCheckDateTime, "yyyy-MM-dd HH:mm:ss"))
+        AppVar.LastSmsCheckDateTime = IIf(sLastSmsCheckDateTime = "", Nothing, ToDate(sLastSmsCheckDateTime, DTDBFull))
         ' The registry value is named LastTrackerPushDateTime, not after the field.
         Dim sLastTrackPlusPushDateTime As String = ReadReg("LastTrackerPushDateTime", Nothing, "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
-        AppVar.LastTrackPlusPushDateTime = IIf(sLastTrackPlusPushDateTime = "", Nothing, ToDate(sLastTrackPlusPushDateTime, "yyyy-MM-dd HH:mm:ss"))
+        AppVar.LastTrackPlusPushDateTime = IIf(sLastTrackPlusPushDateTime = "", Nothing, ToDate(sLastTrackPlusPushDateTime, DTDBFull))
 
         ' All seven keys are preset so OpenConnection can index them even when the file is missing
         ' or leaves an element out.
@@ -296,7 +296,7 @@ Err_Handler:
             ' With no quoting software set, the built-in one is used. The image path then becomes
             ' the Images folder, replacing the stored ImagePath.
             If AppVar.QuotingSoftware = "" Then
-                AppVar.QuotingSoftware = "BririFen"
+                AppVar.QuotingSoftware = QS.BririFen
                 AppVar.QuotingSoftwareImagePath = AppVar.AppPath & "Images\"
             End If
         Else
@@ -309,8 +309,8 @@ Err_Handler:
     Public Function UsingInternalImages(Optional sQSCode As String = "") As Boolean
         If sQSCode <> "" Then
             ' Codes must match exactly, including case.
-            Return (sQSCode = "ADX" Or sQSCode = "CCC" Or sQSCode = "MIT" Or sQSCode = "CZ")
-        Else : Return (AppVar.QuotingSoftware = "BririFen" Or AppVar.QuotingSoftware = "Audatex, CCC, Mitchell" Or AppVar.QuotingSoftware = "CrashZone" Or AppVar.QuotingSoftwareImagePath = "Internal")
+            Return (sQSCode = QSCodes.Audatex Or sQSCode = QSCodes.CCC Or sQSCode = QSCodes.Mitchell Or sQSCode = QSCodes.CrashZone)
+        Else : Return (AppVar.QuotingSoftware = QS.BririFen Or AppVar.QuotingSoftware = QS.Audatex_CCC_Mitchell Or AppVar.QuotingSoftware = QS.CrashZone Or AppVar.QuotingSoftwareImagePath = "Internal")
         End If
     End Function
 

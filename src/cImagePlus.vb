@@ -86,7 +86,7 @@ Public Class cImagePlus
         End If
 
         ' BririFen and Quotimation need no sync path. Any other named quoting software does.
-        If QuotingSoftware <> "" And (QuotingSoftware <> "BririFen" And QuotingSoftware <> "Quotimation") And QuotingSoftwareSyncPath = "" Then
+        If QuotingSoftware <> "" And (QuotingSoftware <> QS.BririFen And QuotingSoftware <> QS.Quotimation) And QuotingSoftwareSyncPath = "" Then
             If mGlobalShared.Settings.LogAll = True Then
                 RaiseEvent StatusUpdated(Me.StatusPrefix & "Quoting software sync path not set", cAPI.StatusTypes.Warning)
             End If
@@ -94,7 +94,7 @@ Public Class cImagePlus
         End If
 
         ' Only Quotimation can run without an image path.
-        If QuotingSoftware <> "" And QuotingSoftware <> "Quotimation" And QuotingSoftwareImagePath = "" Then
+        If QuotingSoftware <> "" And QuotingSoftware <> QS.Quotimation And QuotingSoftwareImagePath = "" Then
             If mGlobalShared.Settings.LogAll = True Then
                 RaiseEvent StatusUpdated(Me.StatusPrefix & "Quoting software image path not set", cAPI.StatusTypes.Warning)
             End If
@@ -287,9 +287,9 @@ ErrorHandler:
             Return Me.MoveLocalImages_PP(PPInstance, PPInstance.AppVar)
         Else
             Select Case Me.QuotingSoftware
-                Case "AutoQuote"
+                Case QS.AutoQuote
                     Call Me.MoveLocalImages_AutoQuote()
-                Case "FlexiQuote"
+                Case QS.FlexiQuote
                     Call Me.MoveLocalImages_FlexiQuote()
             End Select
             If Not PPInstance Is Nothing Then
@@ -671,7 +671,7 @@ ErrorHandler:
                                         iSuffix += 1
                                         dRecordInsert("QTNNO") = iSuffix
                                         dRecordInsert("SUBQUOTE") = 0
-                                        dRecordInsert("QTNDATE") = mCyvezaConverter.ToDateStr(Now, "yyyy-MM-dd", "")
+                                        dRecordInsert("QTNDATE") = mCyvezaConverter.ToDateStr(Now, DTDB, "")
                                         dRecordInsert("REGO") = dJobInfo("JobDetails.Rego")
                                         dRecordInsert("JOB_STAGE") = 0
                                         dRecordInsert("INSURER_ID") = 1
@@ -924,7 +924,7 @@ ErrorHandler:
                                     ' A notes row is added only when the info file carries notes.
                                     If dJobInfo("JobDetails.Notes") <> "" Then
                                         dRecordInsert = New Dictionary(Of String, String)
-                                        dRecordInsert("Created") = mCyvezaConverter.ToDateStr(Now, "yyyy-MM-dd HH:mm:ss", "")
+                                        dRecordInsert("Created") = mCyvezaConverter.ToDateStr(Now, DTDBFull, "")
                                         dRecordInsert("JobID") = lJobID
                                         dRecordInsert("Details") = dJobInfo("JobDetails.Notes")
                                         Call PP.DB.UpdateRSRow("ID=0", "Notes", dRecordInsert)

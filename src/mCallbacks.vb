@@ -17,7 +17,7 @@ Module mCallbacks
     End Sub
     Public Sub ImagePlus_DownloadImages_Completed()
         ST.LastImagePlusCheck = Now
-        mFunctions.WriteReg("LastImagePlusCheck", ToDateStr(ST.LastImagePlusCheck, "yyyy-MM-dd HH:mm:ss", ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
+        mFunctions.WriteReg("LastImagePlusCheck", ToDateStr(ST.LastImagePlusCheck, DTDBFull, ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
     End Sub
     Public Sub BririFen_OpenConnection_Completed(ByRef PPInstance As cBririFen)
         PPInstance.Client.SubscriptionStatus = PPInstance.GetSubscriptionDetails("", "")

@@ -140,14 +140,14 @@ PPUpdated:
         End If
 finish:
         PP.LastUpdateCheckDateTime = Now
-        mFunctions.WriteReg("LastUpdateCheckDateTime", ToDateStr(PP.LastUpdateCheckDateTime, "yyyy-MM-dd HH:mm:ss", ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
+        mFunctions.WriteReg("LastUpdateCheckDateTime", ToDateStr(PP.LastUpdateCheckDateTime, DTDBFull, ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
         PPInstance.Client.SubscriptionStatus = PPInstance.GetSubscriptionDetails(PPInstance.Client.Code, PPInstance.Client.SubscriptionKey)
     End Sub
 
     Public Function RunBackup(ByRef PP As cBririFen.ApplicationVariables) As Boolean
         If PP.BackupPath <> "" Then
             RunBackup = False
-            Dim backupFile As String = PP.SQL("Database") & " (" & PP.DBVersionString & ") " & ToDateStr(Now(), "yy-MM-dd - HH.mm.ss", "") & ".bak"
+            Dim backupFile As String = PP.SQL("Database") & " (" & PP.DBVersionString & ") " & ToDateStr(Now(), DTBackup, "") & ".bak"
             Dim backupDest As String = PP.BackupPath & backupFile
             Dim backupFileZip As String = backupDest & ".zip"
             Try
@@ -185,12 +185,12 @@ finish:
             End Try
             PP.LastBackupDateTime = Now
             If System.IO.File.Exists(backupFileZip) Then
-                mFunctions.WriteReg("LastBackupDateTime", ToDateStr(PP.LastBackupDateTime, "yyyy-MM-dd HH:mm:ss", ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
+                mFunctions.WriteReg("LastBackupDateTime", ToDateStr(PP.LastBackupDateTime, DTDBFull, ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
                 mFunctions.WriteReg("LastBackupMessage", "Database successfully backed up to " & backupFileZip, "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
                 LogToAPI("Database backup (.bak.zip) successful")
                 RunBackup = True
             ElseIf System.IO.File.Exists(backupDest) Then
-                mFunctions.WriteReg("LastBackupDateTime", ToDateStr(PP.LastBackupDateTime, "yyyy-MM-dd HH:mm:ss", ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
+                mFunctions.WriteReg("LastBackupDateTime", ToDateStr(PP.LastBackupDateTime, DTDBFull, ""), "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
                 mFunctions.WriteReg("LastBackupMessage", "Database successfully backed up to " & backupDest, "Software\BririFen Software\Server Tool", mFunctions.RegistryRootTypes.HKLM)
                 LogToAPI("Database backup (.bak) successful")
                 RunBackup = True

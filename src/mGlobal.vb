@@ -68,7 +68,7 @@ Module mGlobal
         ST.ImagePlusPath = String.Concat(ST.AppPath, "ImagePlus\Images\")
 
         'so we can check that its loaded correctly later
-        IniFile.IniFilePath = String.Concat(ST.AppPath, "config.ini")
+        IniFile.IniFilePath = String.Concat(ST.AppPath, IniFileName)
 
         ' On first run the ini is seeded from the registry, using the defaults given here.
         If Not File.Exists(IniFile.IniFilePath) Then
