@@ -259,15 +259,15 @@ ErrorHandler:
             sFieldTypePath = mGlobalShared.ST.ImagePlusPath & sFieldType
             If System.IO.Directory.Exists(sFieldTypePath) Then
                 Dim di As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(sFieldTypePath)
-                For Each fi2 As System.IO.DirectoryInfo In di.GetDirectories()
+                For Each diFolder As System.IO.DirectoryInfo In di.GetDirectories()
                     ' A folder is removed only when it holds no .jpg files and was created at
                     ' least 5 minutes ago. A folder that was just created, or a "new" folder
                     ' holding only info.xml, survives for that long.
-                    If mFunctions.GetFileList(fi2.FullName, "*.jpg", True).Length = 0 And Not DateDiff(DateInterval.Minute, fi2.CreationTime, Now) < 5 Then
+                    If mFunctions.GetFileList(diFolder.FullName, "*.jpg", True).Length = 0 And Not DateDiff(DateInterval.Minute, diFolder.CreationTime, Now) < 5 Then
                         Try
                             ' A failed delete is ignored. The folder is tried again on the next
                             ' run.
-                            My.Computer.FileSystem.DeleteDirectory(fi2.FullName, FileIO.DeleteDirectoryOption.DeleteAllContents)
+                            My.Computer.FileSystem.DeleteDirectory(diFolder.FullName, FileIO.DeleteDirectoryOption.DeleteAllContents)
                         Catch ex As Exception
                         End Try
                     End If
@@ -362,15 +362,15 @@ ErrorHandler:
             sPath = mGlobalShared.ST.ImagePlusPath & fld
             If System.IO.Directory.Exists(sPath) Then
                 Dim di As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(sPath)
-                For Each fi2 As System.IO.DirectoryInfo In di.GetDirectories()
+                For Each diFolder As System.IO.DirectoryInfo In di.GetDirectories()
                     cImages = New Collection
-                    cImageList = mFunctions.GetFileList(fi2.FullName, "*.jpg", True)
+                    cImageList = mFunctions.GetFileList(diFolder.FullName, "*.jpg", True)
                     If Not cImageList Is Nothing Then
                         For Each sFile As String In cImageList
                             cImages.Add(mFunctions.GetFileNameOnly(sFile))
                             iImageCount += 1
                         Next
-                        dFields(fi2.Name) = cImages
+                        dFields(diFolder.Name) = cImages
                     End If
                 Next
             End If
@@ -427,7 +427,6 @@ ErrorHandler:
         sAppFolderAQ = mFunctions.GetAbsolutePath(QuotingSoftwareSyncPath)
 
         iImageCount = 0
-        dImageList = New Dictionary(Of String, Dictionary(Of String, Collection))
         dImageList = Me.GetLocalImages(iImageCount)
         If iImageCount = 0 Then Exit Function
 
@@ -525,7 +524,7 @@ ErrorHandler:
                                     ' AutoQuote names images <estimate>.Inn. Extension ".I03"
                                     ' minus its first two characters gives "03" = 3. With 1234.I01
                                     ' to 1234.I03 present, new images start at 1234.I04.
-                                    Dim oImageFiles As Object = mFunctions.GetFileInfoList(QuotingSoftwareImagePath, sEstNum & ".I*", mFunctions.FileOrderOptions.FileName, False)
+                                    Dim oImageFiles As List(Of System.IO.FileInfo) = mFunctions.GetFileInfoList(QuotingSoftwareImagePath, sEstNum & ".I*", mFunctions.FileOrderOptions.FileName, False)
                                     sImageIndex = ""
                                     iHighestImage = 0
                                     For Each fi As System.IO.FileInfo In oImageFiles
@@ -537,16 +536,12 @@ ErrorHandler:
                                     Next
                                     iImageNumber = iHighestImage + 1
                                     For Each sImage As String In kvpb.Value
-                                        sDestImagePath = sSourceImagePath & sImage
+                                        sSourceImage = sSourceImagePath & sImage
                                         ' PadLeft only sets a minimum width, so image 100 and
                                         ' above get three digits.
                                         sDestImage = sEstNum & ".I" & iImageNumber.ToString.PadLeft(2, "0"c)
-                                        sSourceImage = QuotingSoftwareImagePath & sDestImage
-                                        ' Despite the variable names, the key here is the local
-                                        ' file and the value is the AutoQuote destination,
-                                        ' matching the source-to-destination order
-                                        ' DoMoveLocalImages expects.
-                                        dImageInsert(sDestImagePath) = sSourceImage
+                                        sDestImagePath = QuotingSoftwareImagePath & sDestImage
+                                        dImageInsert(sSourceImage) = sDestImagePath
                                         iImageNumber += 1
                                     Next
                                 End If
@@ -604,7 +599,6 @@ ErrorHandler:
         End If
 
         iImageCount = 0
-        dImageList = New Dictionary(Of String, Dictionary(Of String, Collection))
         dImageList = Me.GetLocalImages(iImageCount)
         If iImageCount = 0 Then Exit Function
 
@@ -801,35 +795,34 @@ ErrorHandler:
                                     'NOTE: the destimage number gets incremented in FlexiQuote by FQ when they import them so we can't reliably guarantee
                                     'the next one.  We need to search for the highest one already in the folder and then import the rest at the index after it.
                                     Dim sSuffix As String = sEstNum & "_" & iSubQuote & "*.jpg"
-                                    Dim iImageNumber2 As Integer = 0
+                                    Dim iHighestImage As Integer = 0
                                     Dim sImageIndex As String = ""
                                     ' FlexiQuote names images <estimate>_<subquote><3 digits>.jpg.
                                     ' For quote 1234 subquote 0, "1234_0007.jpg" minus "1234_0"
                                     ' and ".jpg" gives 7, so new images start at 1234_0008.jpg.
-                                    Dim xinfo = mFunctions.GetFileInfoList(QuotingSoftwareImagePath, sSuffix, mFunctions.FileOrderOptions.FileName, False)
-                                    If xinfo IsNot Nothing Then
-                                        Dim iImageNumber3 As Integer = 0
-                                        For Each fi As System.IO.FileInfo In xinfo
+                                    Dim oImageFiles = mFunctions.GetFileInfoList(QuotingSoftwareImagePath, sSuffix, mFunctions.FileOrderOptions.FileName, False)
+                                    If oImageFiles IsNot Nothing Then
+                                        Dim iImageIndex As Integer = 0
+                                        For Each fi As System.IO.FileInfo In oImageFiles
                                             sImageIndex = fi.Name
                                             sImageIndex = sImageIndex.Replace(sEstNum & "_" & iSubQuote, "")
                                             sImageIndex = sImageIndex.Replace(".jpg", "")
-                                            iImageNumber3 = mCyvezaConverter.ToInt(sImageIndex)
+                                            iImageIndex = mCyvezaConverter.ToInt(sImageIndex)
 
                                             'Added this bit so FQ images are always added at the end of the list
-                                            If iImageNumber3 > iImageNumber2 Then
-                                                iImageNumber2 = iImageNumber3
+                                            If iImageIndex > iHighestImage Then
+                                                iHighestImage = iImageIndex
                                             End If
                                         Next
                                     End If
-                                    iImageNumber = iImageNumber2 + 1
+                                    iImageNumber = iHighestImage + 1
                                     For Each sImage As String In kvpb.Value
                                         'The image number is appended as the last 3 digits as FQ do not programatically
                                         'guarantee that its a unique number that has not yet been used.
-                                        sSourceImage = iImageNumber.ToString("D3")
-                                        sDestImagePath = sSourceImagePath & sImage
-                                        sDestImage = sEstNum & "_" & iSubQuote & sSourceImage & ".jpg"
-                                        sSourceImage = QuotingSoftwareImagePath & sDestImage
-                                        dImageInsert(sDestImagePath) = sSourceImage
+                                        sSourceImage = sSourceImagePath & sImage
+                                        sDestImage = sEstNum & "_" & iSubQuote & iImageNumber.ToString("D3") & ".jpg"
+                                        sDestImagePath = QuotingSoftwareImagePath & sDestImage
+                                        dImageInsert(sSourceImage) = sDestImagePath
                                         iImageNumber += 1
                                     Next
                                 End If
@@ -862,7 +855,7 @@ ErrorHandler:
         End If
 
         Dim iImageCount As Integer = 0
-        Dim dImageList As New Dictionary(Of String, Dictionary(Of String, Collection))
+        Dim dImageList As Dictionary(Of String, Dictionary(Of String, Collection))
         Dim sFieldType, sFieldValue As String
         Dim sEstNumSQL As String
         Dim sSourceImage As String
