@@ -176,12 +176,12 @@ ErrorHandler:
             Dim oRetr As String = ""
             Dim iRetr As Integer = 0
 
-            Dim ctlr As System.Data.DataRow = Nothing
+            Dim CommLogRow As System.Data.DataRow = Nothing
             Dim MsgRow As System.Data.DataRow = Nothing
 
             For Each oJProperty As Newtonsoft.Json.Linq.JProperty In oLines
 
-                ctlr = Nothing
+                CommLogRow = Nothing
                 MsgRow = Nothing
 
                 oSmsId = ToLng(oJProperty.Value("sms_log_id"))
@@ -192,11 +192,11 @@ ErrorHandler:
                 If oSmsId > 0 Then
                     Dim iMessageID As Long
 
-                    ctlr = PP.DB.SelectFirstRow(PP.DB.OpenTable("*", "CommLog", "SmsID=" & oSmsId & " AND IsInbound=0", ""), "")
+                    CommLogRow = PP.DB.SelectFirstRow(PP.DB.OpenTable("*", "CommLog", "SmsID=" & oSmsId & " AND IsInbound=0", ""), "")
 
-                    If ctlr IsNot Nothing Then
+                    If CommLogRow IsNot Nothing Then
 
-                        iMessageID = ToLng(ctlr("MessageID"))
+                        iMessageID = ToLng(CommLogRow("MessageID"))
 
                         If iMessageID > 0 Then MsgRow = PP.DB.SelectFirstRow(PP.DB.OpenTable("*", "Messages", "ID=" & iMessageID, ""), "")
 
@@ -220,14 +220,14 @@ ErrorHandler:
 
                 Else
                     oTableName = "CommLog"
-                    If ctlr IsNot Nothing Then
+                    If CommLogRow IsNot Nothing Then
 
-                        dFields("UserID") = ToLng(ctlr("UserID"))
+                        dFields("UserID") = ToLng(CommLogRow("UserID"))
 
-                        dFields("JobID") = ToStr(ctlr("JobID"))
+                        dFields("JobID") = ToStr(CommLogRow("JobID"))
                         If dFields("JobID") = "" Then dFields.Remove("JobID")
 
-                        dFields("MessageID") = ToStr(ctlr("MessageID"))
+                        dFields("MessageID") = ToStr(CommLogRow("MessageID"))
                         If dFields("MessageID") = "" Then dFields.Remove("MessageID")
 
                     Else
@@ -349,12 +349,12 @@ ErrorHandler:
 
                             oRowIDs = PP.DB.OpenTable("RowID", "CloudQueue [Q]", sWhereClause & " AND Q.Action='" & oDsItem.Key & "' AND Q.TableName='" & sTableName & "'", "")
 
-                            Dim oNewestRow As DataRow = oDsItem.Value.Tables(0).NewRow
+                            Dim oNewRow As DataRow = oDsItem.Value.Tables(0).NewRow
 
-                            oNewestRow("TableName") = sTableName
-                            oNewestRow("RowIDs") = stringFromColumn(oRowIDs, "RowID", ",")
+                            oNewRow("TableName") = sTableName
+                            oNewRow("RowIDs") = stringFromColumn(oRowIDs, "RowID", ",")
 
-                            oDsItem.Value.Tables(0).Rows.Add(oNewestRow)
+                            oDsItem.Value.Tables(0).Rows.Add(oNewRow)
 
                         Else
 
@@ -659,9 +659,9 @@ BadExit:
         Dim Result As String
         Try
             Dim AES As Security.Cryptography.RijndaelManaged = AES_Cipher(pass)
-            Dim DESEncrypter As Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
+            Dim AESEncrypter As Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
             Dim Buffer As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(input)
-            Result = Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
+            Result = Convert.ToBase64String(AESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
         Catch ex As Exception
             Result = ""
         End Try
@@ -686,8 +686,6 @@ BadExit:
 
     Public Function AESDecrypt(ByVal ciphertext As String) As String
 
-        Dim sCryptoAES As String = ciphertext
-
         Dim eRijndael = New System.Security.Cryptography.RijndaelManaged
 
         eRijndael.Padding = Security.Cryptography.PaddingMode.Zeros
@@ -698,10 +696,9 @@ BadExit:
         Dim bKey() As Byte = System.Text.Encoding.ASCII.GetBytes("KEY-PLACEHOLDER-KEY-PLACEHOLDER-")
         Dim bIV() As Byte = System.Text.Encoding.ASCII.GetBytes("IV--PLACEHOLDER-IV--PLACEHOLDER-")
         Dim decryptor As System.Security.Cryptography.ICryptoTransform = eRijndael.CreateDecryptor(bKey, bIV)
-        Dim sEncryptedString As String = sCryptoAES
 
         '  Convert the encrypted string to a byte array ------------------------------------------------------------------
-        Dim bEncrypted() As Byte = Convert.FromBase64String(sEncryptedString)
+        Dim bEncrypted() As Byte = Convert.FromBase64String(ciphertext)
 
         Dim fromEncrypt() As Byte = New Byte(bEncrypted.Length) {}
 
