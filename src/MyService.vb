@@ -244,7 +244,6 @@ ErrPtr:
 
         If PPInstances.Count > 0 Then
             Dim _pp As cBririFen
-            Dim _d As Boolean
 
             For i = 1 To PPInstances.Count
                 SetActiveInstance(PPInstances(i))
@@ -263,9 +262,7 @@ ErrPtr:
                         If Settings.PushToTrackPlusInterval > 0 Then
                             ' Counts whole minutes since the last push. For example, a push at
                             ' 10:02 and now 10:07 gives 5, which meets an interval of 5.
-                            _d = DateDiff(DateInterval.Minute, .AppVar.LastTrackPlusPushDateTime, Now) >= Settings.PushToTrackPlusInterval
-
-                            If _d Then API.PushDataToTrackPlus(_pp, .AppVar, DateTime.MinValue)
+                            If DateDiff(DateInterval.Minute, .AppVar.LastTrackPlusPushDateTime, Now) >= Settings.PushToTrackPlusInterval Then API.PushDataToTrackPlus(_pp, .AppVar, DateTime.MinValue)
 
                         End If
 

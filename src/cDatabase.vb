@@ -744,8 +744,7 @@ ErrPtr:
     Public Function GetInsertedID() As Long
         'after running an update query with an inset
         'queries the database to return the insert reference
-        Dim lngResult As Long = ToLng(ExecuteScalar("SELECT @@IDENTITY", True, True))
-        Return lngResult
+        Return ToLng(ExecuteScalar("SELECT @@IDENTITY", True, True))
     End Function
 
     Public Function GetFieldValue(ByVal sSelectField As String, ByVal sTable As String, Optional ByVal sWhere As String = "", Optional ByVal sOrderBy As String = "") As Object

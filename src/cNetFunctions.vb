@@ -32,7 +32,7 @@ Public Class cNetFunctions
 	''' values are escaped; keys go in as given.
 	''' </summary>
 	Private Function PrepareURL(sURL As String, Optional dGET As Dictionary(Of String, String) = Nothing, Optional bIgnoreFixedGETParameters As Boolean = False) As String
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 
 		Dim dGETUrl As New Dictionary(Of String, String)
 		Dim sGET As String = ""
@@ -68,7 +68,7 @@ Public Class cNetFunctions
 
 		Return sURL
 
-L0:
+ErrorHandler:
 		ShowError(Err, sURL)
 	End Function
 
@@ -141,7 +141,7 @@ L0:
     End Function
 
     Public Function SendJsonToUrl(bLogIfDebugEnabled As Boolean, sURL As String, sJson As String, Optional bExternalURL As Boolean = False) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         StartMeasuringTime("SendJsonToUrl")
 
@@ -175,7 +175,7 @@ L0:
 
         Return serverResponse
 
-L0:
+ErrorHandler:
         ShowError(Err, "")
         ' Any failure rechecks connectivity so that following calls can return early.
         InternetDisconnected = CheckInternetDisconnected()
@@ -187,7 +187,7 @@ L0:
 	''' </summary>
 	Public Delegate Sub UploadFileCallback(lBytesUploaded As Long)
 	Public Function UploadJson(bLogIfDebugEnabled As Boolean, sURL As String, sJson As String, Optional oCallbackFunction As UploadFileCallback = Nothing) As String
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 
 		StartMeasuringTime("UploadJson")
 
@@ -236,13 +236,13 @@ L0:
 
 		Return sServerResponse
 
-L0:
+ErrorHandler:
 		ShowError(Err, "")
 		InternetDisconnected = CheckInternetDisconnected()
 	End Function
 
 	Public Function DownloadFile(url As String, savePath As String) As Boolean
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 
 		If InternetDisconnected Then Return False
 
@@ -263,7 +263,7 @@ L0:
 		' Success means a saved file larger than 1024 bytes. Anything smaller counts as failure.
 		Return (GetFileSize(savePath) > 1024)
 
-L0:
+ErrorHandler:
 		ShowError(Err, "")
 		InternetDisconnected = CheckInternetDisconnected()
 	End Function
@@ -285,7 +285,7 @@ L0:
 	End Function
 
 	Public Function UploadFile(url As String, filePath As String, Optional oFunction As UploadFileCallback = Nothing) As String
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 
 		If InternetDisconnected Then Return ""
 
@@ -328,7 +328,7 @@ L0:
 
 		Return serverResponse
 
-L0:
+ErrorHandler:
 		If fileStream IsNot Nothing Then fileStream.Close()
 		ShowError(Err, "")
 		InternetDisconnected = CheckInternetDisconnected()

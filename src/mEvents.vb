@@ -168,7 +168,7 @@ finish:
                         ' delete older files:
                         Dim Files = mFunctions.GetFileInfoList(PP.BackupPath, "*.bak*", mFunctions.FileOrderOptions.Creation, True)
                         Dim a = 0
-                        For Each file As IO.FileInfo In CType(Files, System.Collections.IEnumerable)
+                        For Each file As IO.FileInfo In Files
                             If a >= Settings.BackupRetention Then System.IO.File.Delete(file.FullName)
                             a += 1
                         Next

@@ -37,14 +37,14 @@ Module mGlobal
     Public Sub SetAppVariables()
         On Error Resume Next
 
-        Dim _ar1() As String
+        Dim _versionParts() As String
 
-        _ar1 = Reflection.Assembly.GetExecutingAssembly().GetName.Version.ToString().Split("."c)
+        _versionParts = Reflection.Assembly.GetExecutingAssembly().GetName.Version.ToString().Split("."c)
         ' The minor part is padded to two digits so versions compare as decimals. For example, 3.7
         ' becomes 3.07 and sorts below 3.10. This holds only while the minor number stays below
         ' 100.
-        ST.AppVersion = ToDec(String.Concat(_ar1(0), ".", _ar1(1).PadLeft(2, "0"c)), 3)
-        ST.AppVersionString = String.Concat(_ar1(0), ".", _ar1(1).PadLeft(2, "0"c))
+        ST.AppVersion = ToDec(String.Concat(_versionParts(0), ".", _versionParts(1).PadLeft(2, "0"c)), 3)
+        ST.AppVersionString = String.Concat(_versionParts(0), ".", _versionParts(1).PadLeft(2, "0"c))
 
         ST.AppPath = GetPathOnly(Reflection.Assembly.GetExecutingAssembly().Location)
 
