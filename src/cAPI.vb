@@ -216,7 +216,7 @@ ErrorHandler:
                     dFields("SenderID") = ToLng(MsgRow("RecipientID"))
                     dFields("RecipientID") = ToLng(MsgRow("SenderID"))
                     dFields("Message") = oBody
-                    dFields("IsUnread") = CStr(1)
+                    dFields("IsUnread") = 1
 
                 Else
                     oTableName = "CommLog"
